@@ -113,7 +113,7 @@ L0:
     Call DealError(Err.Description & " @ Session.Load")
     Resume Next
 L1:
-    Load = Me.LoadReal()
+    Load = Me.LoadReal(Vars)
     ' The failure is remembered so that later searches do not try to log in again.
     LoadFail = (VB.UCase(GetVar(Load, "Result", "")) = "FAIL")
 
@@ -505,12 +505,14 @@ L1:
         End If
     
     ' The dialled digits are spread out with wildcards, so "5551" becomes "%5%5%5%1%". That
-    ' pattern matches stored numbers with any separators, such as "555-1" or "(555) 1".
+    ' pattern matches stored numbers with any separators, such as "555-1" or "(555) 1". The loop
+    ' works on a copy, so Tel keeps the digits for the check of each record below.
     If Tel <> "#" Then
         FindTel = "%"
-        Do While Len(Tel) > 0
-            FindTel = FindTel & Left$(Tel, 1) & "%"
-            Tel = Mid$(Tel, 2)
+        Dim TelLeft As String = Tel
+        Do While Len(TelLeft) > 0
+            FindTel = FindTel & Left$(TelLeft, 1) & "%"
+            TelLeft = Mid$(TelLeft, 2)
         Loop
     End If
     
