@@ -11,7 +11,7 @@ Public Class MSCRMTests
         End Sub
     End Class
 
-    Private Shared ReadOnly DataFile As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "Microsoft.Crm.Platform.Proxy", "crm-data.xml"))
+    Private Shared ReadOnly DataFile As String = RepoFile("stubs", "Microsoft.Crm.Platform.Proxy", "crm-data.xml")
     Private Const JohnId As String = "{C0000000-0000-0000-0000-000000000001}"
 
     Private Function Started(Optional ByVal settings As String = "{Server=localhost}", Optional ByVal host As Object = Nothing, Optional ByVal load As String = "{Client=0}") As Session

@@ -6,6 +6,13 @@
 Module Ui
     Private Pump As Form
 
+    ''' <summary>
+    ''' A file of this repository, from the test's output folder.
+    ''' </summary>
+    Function RepoFile(ByVal ParamArray parts() As String) As String
+        Return IO.Path.GetFullPath(IO.Path.Combine({AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."}.Concat(parts).ToArray()))
+    End Function
+
     Function OnUi(Of T)(ByVal work As Func(Of T)) As T
         If Pump Is Nothing Then
             Dim ready As New Threading.ManualResetEvent(False)

@@ -13,6 +13,12 @@ Module ActProLib
 
   Public objHost As Object
 
+  ' Windows' window messaging, used by DoActionReal to hand commands to ObroZo's window.
+  Declare Function FindWindow Lib "user32" Alias "FindWindowA" (ByVal lpClassName As Integer, ByVal lpWindowName As String) As Integer
+  Declare Function FindWindowEx Lib "user32" Alias "FindWindowExA" (ByVal hWndParent As Integer, ByVal hWndChildAfter As Integer, ByVal lpszClass As String, ByVal lpszWindow As String) As Integer
+  Declare Function SendMessageText Lib "user32" Alias "SendMessageA" (ByVal hWnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As String) As Integer
+  Declare Function SendMessageGetText Lib "user32" Alias "SendMessageA" (ByVal hWnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As System.Text.StringBuilder) As Integer
+
   Public Sub Main()
 
   End Sub
@@ -110,6 +116,28 @@ Module ActProLib
 ' Logs the error, then continues after the failing statement.
 ErrH:
     DealError(Err.Description & " @ plgActPro.GetContact")
+    Resume Next
+  End Function
+
+  ''' <summary>
+  ''' The first top-level window whose title matches the Like pattern or, given a parent window, its
+  ''' first child window whose text matches. 0 when none does.
+  ''' </summary>
+  Function FindWindowTitle(ByVal Pattern As String, Optional ByVal ParentWnd As Integer = 0) As Integer
+    On Error GoTo ErrH
+    Dim Txt As New System.Text.StringBuilder(256)
+
+    ' WM_GETTEXT (&HD) reads the text of a control in another process too.
+    FindWindowTitle = FindWindowEx(ParentWnd, 0, Nothing, Nothing)
+    Do While FindWindowTitle <> 0
+      SendMessageGetText(FindWindowTitle, &HD, Txt.Capacity, Txt)
+      If Txt.ToString() Like Pattern Then Exit Function
+      FindWindowTitle = FindWindowEx(ParentWnd, FindWindowTitle, Nothing, Nothing)
+    Loop
+
+    Exit Function
+ErrH:
+    DealError(Err.Description & " @ basActPro.FindWindowTitle")
     Resume Next
   End Function
 

@@ -304,13 +304,12 @@ Error_Handler:
         Dim sFilter As String
         Dim bList As Boolean
         Dim StartTime As Single
-        Dim query As Object
         Dim MaxFind As Short
 
         Dim xmlOut As String
         Dim ResultXML As String
         Dim xmlDoc As XmlDocument
-        Dim xmlPeople As XmlNodeList
+        Dim xmlPeople As Object
         Dim person As String
         Dim Match As Integer
         Dim rdFound As String
@@ -346,13 +345,13 @@ Error_Handler:
         StartTime = Microsoft.VisualBasic.Timer
 
         If sId <> "#" Then
-            query.Credentials = Net.CredentialCache.DefaultCredentials
-            query.Url = Server & "/Act2005services/CRMQuery.srf"
             If Right(sId, 1) <> "}" Then sId = sId & "}"
-            sFilter += "</entity></fetch>"
-            xmlDoc = New XmlDocument
-            xmlDoc.LoadXml("<?xml version='1.0'?>" & xmlOut)
-            xmlPeople = xmlDoc.GetElementsByTagName("result")
+            ' CP names a company and CT a contact; the ID is the 36 characters after the prefix.
+            If Left(sId, 2) = "CP" Then
+                person = GetCompany(ACTFM.Companies.GetCompaniesByID(Nothing, {New Guid(Mid(sId, 3, 36))})(0))
+            Else
+                person = GetContact(ACTFM.Contacts.GetContactsByID(Nothing, {New Guid(Mid(sId, 3, 36))})(0))
+            End If
             ResultXML = person
             AddVar(ResultXML, "Tel", sTel)
             AddVar(ResultXML, "NiceTel", GetVar(rd, "NiceTel"))
@@ -366,12 +365,13 @@ Error_Handler:
 
         If sTel <> "#" Then
             ' Each digit is wrapped in % wildcards for a LIKE pattern, so 123 becomes %1%2%3% and
-            ' matches those digits in order with any separators between them. The loop consumes
-            ' sTel, which is empty afterwards.
+            ' matches those digits in order with any separators between them. The loop works on a
+            ' copy, so sTel keeps the digits for the match test below.
             PhoneList = "%"
-            Do While Len(sTel) > 0
-                PhoneList = PhoneList & Left(sTel, 1) & "%"
-                sTel = Mid(sTel, 2)
+            Dim sDigits As String = sTel
+            Do While Len(sDigits) > 0
+                PhoneList = PhoneList & Left(sDigits, 1) & "%"
+                sDigits = Mid(sDigits, 2)
             Loop
         End If
 
@@ -401,8 +401,8 @@ Error_Handler:
             End If
             sFilter += "</entity></fetch>"
             xmlOut = ""
-            xmlDoc = New XmlDocument
-            xmlPeople = xmlDoc.GetElementsByTagName("result")
+            ' Pass 1 reads ACT!'s companies and pass 2 its contacts, as CacheRecordReal reads them.
+            xmlPeople = If(Pass = 1, CObj(ACTFM.Companies.GetCompanies(Nothing, Nothing)), ACTFM.Contacts.GetContacts(Nothing))
 
             If xmlPeople Is Nothing Then
                 If Pass = 3 Then
@@ -416,13 +416,14 @@ Error_Handler:
             End If
             For Match = 0 To xmlPeople.Count - 1
 
+                person = If(Pass = 1, GetCompany(xmlPeople(Match)), GetContact(xmlPeople(Match)))
                 Fields = ""
                 FieldList = ""
                 ' Fields holds the four phone numbers as digits only, comma-separated, so a
                 ' digits-only Tel can be located with InStr.
-                Fields = DigitsOnly(GetVar(person, "Phone1")) & "," & _
-                         DigitsOnly(GetVar(person, "Phone2")) & "," & _
-                         DigitsOnly(GetVar(person, "Phone3")) & "," & _
+                Fields = DigitsOnly(GetVar(person, "Business")) & "," & _
+                         DigitsOnly(GetVar(person, "Business2")) & "," & _
+                         DigitsOnly(GetVar(person, "Home")) & "," & _
                          DigitsOnly(GetVar(person, "Mobile"))
                 If sText <> "#" Then
 
@@ -444,9 +445,9 @@ Error_Handler:
                         AddVar(rdFound, "Id", GetVar(person, "Id"))
                         AddVar(rdFound, "Name", GetVar(person, "Name"))
                         AddVar(rdFound, "Company", GetVar(person, "Company"))
-                        AddVar(rdFound, "Phone 1", GetVar(person, "Phone1"))
-                        AddVar(rdFound, "Phone 2", GetVar(person, "Phone2"))
-                        AddVar(rdFound, "Phone 3", GetVar(person, "Phone3"))
+                        AddVar(rdFound, "Phone 1", GetVar(person, "Business"))
+                        AddVar(rdFound, "Phone 2", GetVar(person, "Business2"))
+                        AddVar(rdFound, "Phone 3", GetVar(person, "Home"))
                         AddVar(rdFound, "Mobile", GetVar(person, "Mobile"))
                         ' List entries are numbered from 1: List1, List2 and so on.
                         AddVar(ResultXML, "List" & NumFound, rdFound)
