@@ -308,7 +308,6 @@ Error_Handler:
 
         Dim xmlOut As String
         Dim ResultXML As String
-        Dim xmlDoc As XmlDocument
         Dim xmlPeople As Object
         Dim person As String
         Dim Match As Integer
