@@ -250,7 +250,11 @@ Error_Handler:
         ' ACTFM is assigned before logging on, so it is not Nothing afterwards even when LogOn
         ' raises an error.
         ACTFM = New ActFramework
+        ' A database that needs a user name and password refuses the first logon, so its error is
+        ' passed over and only the logon with them decides the result.
+        On Error Resume Next
         ACTFM.LogOn(DbFile)
+        On Error GoTo Error_Handler
         ACTFM.LogOn(DbFile, UserName, Password)
 
         ' The error handler writes Err.Description into LoadReal and Resume Next carries on here,
@@ -281,9 +285,11 @@ Error_Handler:
     Public Function UnloadReal() As String
         On Error GoTo Error_Handler
 
-        ' With ACTFM cleared, FindReal and CacheStart log on again on their next call, FindReal
-        ' only while LoadFail is False.
+        ' Logging off closes the database session. With ACTFM cleared, FindReal and CacheStart
+        ' log on again on their next call, FindReal only while LoadFail is False.
+        If Not ACTFM Is Nothing Then ACTFM.LogOff()
         ACTFM = Nothing
+        cmCache = Nothing
         clCache = Nothing
         Exit Function
 Error_Handler:
@@ -356,7 +362,9 @@ Error_Handler:
             AddVar(ResultXML, "NiceTel", GetVar(rd, "NiceTel"))
             AddVar(ResultXML, "Speed", Int((Microsoft.VisualBasic.Timer - StartTime) * 1000) / 1000)
             AddVar(ResultXML, "Matches", NumFound)
-            AddVar(ResultXML, "Result", "Success")
+            ' An Id that names no record fails with NoFind, as a search that finds nothing does.
+            AddVar(ResultXML, "Result", IIf(Len(person), "Success", "Fail"))
+            If Len(person) = 0 Then AddVar(ResultXML, "Reason", "NoFind")
             FindReal = ResultXML
             Exit Function
         End If
@@ -547,6 +555,9 @@ Error_Handler:
 
             Case "NEW CONTACT", "NEWCONTACT"
                 AddVar(tact, "Cmd", "NewContact")
+            Case Else
+                ' Any other action makes no command, so nothing is sent.
+                tact = ""
         End Select
 
         If Len(tact) > 0 Then

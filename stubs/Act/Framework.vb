@@ -55,10 +55,17 @@ Namespace Act.Framework
         Private LoggedOn As Boolean
 
         ''' <summary>
-        ''' Opens the database file; the logon with a user name and password gives access to it.
+        ''' Opens the database file without a user name, which only a database with no users allows.
         ''' </summary>
         Public Sub LogOn(ByVal File As String)
             Db = New Act.Shared.ActDatabase(File)
+            LoggedOn = (Db.Records("user").Count = 0)
+            If Not LoggedOn Then Throw New UnauthorizedAccessException("This database needs a user name and password")
+        End Sub
+
+        Public Sub LogOff()
+            LoggedOn = False
+            Db = Nothing
         End Sub
 
         Public Sub LogOn(ByVal File As String, ByVal UserName As String, ByVal Password As String)
