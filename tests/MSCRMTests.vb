@@ -66,6 +66,8 @@ Public Class MSCRMTests
     Public Sub Load_succeeds_hidden_with_Client_0_and_fails_with_the_reason_without_data()
         Dim s As Session = Started()
         Assert.False(s.fMain.Visible)
+        s.Unload()
+        Assert.Equal("{Result=Success}", s.Load("{Client=0}"))
         Environment.SetEnvironmentVariable("CRM_DATA", IO.Path.Combine(IO.Path.GetTempPath(), "no-such-crm.xml"))
         Dim failed As String = OnUi(Function()
                                         Dim other As New Session
@@ -177,7 +179,8 @@ Public Class MSCRMTests
         End Using
         Assert.Equal({"(01632) 960-101"}, host.Dialled)
         Assert.StartsWith("HTTP/1.1 303 See Other", answer)
-        Assert.Contains("Location: http://crm.example/Activities/Phone/edit.aspx?&pId=" & JohnId & "&pType=1&pName=John Smith&partyid=" & JohnId, answer)
+        Dim escapedId As String = "%7BC0000000-0000-0000-0000-000000000001%7D"
+        Assert.Contains("Location: http://crm.example/Activities/Phone/edit.aspx?&pId=" & escapedId & "&pType=2&pName=John%20Smith&partyid=" & escapedId & "&partytype=2&partyname=John%20Smith&", answer)
         Assert.Contains("&contactInfo=01632960101" & vbCrLf, answer)
 
         Using idle As New Net.Sockets.TcpClient("127.0.0.1", 81)

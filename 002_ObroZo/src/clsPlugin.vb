@@ -47,8 +47,8 @@ End Sub
         Dim ids(0) As System.Guid
         Dim id As String = GetVar(Vars, "Id", "")
 
-        ' An empty or malformed Id makes the Guid constructor raise an error, which goes to
-        ' Err_Handler.
+        ' An empty or malformed Id makes the Guid constructor raise an error, and an Id that names
+        ' no company makes Companies(0) raise one. Err_Handler reports it and ends the command.
         ids(0) = New System.Guid(id)
         Companies = ActApp.ActFramework.Companies.GetCompaniesByID(Nothing, ids)
 
@@ -64,7 +64,7 @@ End Sub
 Exit Sub
 Err_Handler:
 DealError(Err.Description & "  @  " & "ShowCompany")
-Resume Next
+Exit Sub
 End Sub
 
     Public Sub ShowContact(ByVal Vars As String)
@@ -103,7 +103,7 @@ End Sub
 
 Err_Handler:
 DealError(Err.Description & "  @  " & "ShowContact")
-Resume Next
+Exit Sub
     End Sub
 
     Public Sub AddContact(ByVal Vars As String)

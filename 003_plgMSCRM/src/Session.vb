@@ -291,7 +291,9 @@ L1:
         fMain.Top = -50
     End If
     
-    ' Requests run under the Windows identity of the process user.
+    ' Requests run under the Windows identity of the process user. Unload drops the proxy, so a
+    ' later Load makes a new one.
+    If oBizUser Is Nothing Then oBizUser = New Microsoft.Crm.Platform.Proxy.BizUser
     oBizUser.Credentials = System.Net.CredentialCache.DefaultCredentials
     oBizUser.Url = Server & "/mscrmservices/BizUser.srf"
     oUserAuth = oBizUser.WhoAmI()
@@ -423,7 +425,7 @@ L1:
         & "<attribute name='address1_postalcode'/>" _
         & "<attribute name='address1_city'/>" _
         & "<attribute name='address1_country'/>" _
-        & "<attribute name='customertypecodename'/>" _
+        & "<attribute name='customertypecode'/>" _
         & "<attribute name='statuscodename'/>" _
         & "<attribute name='description'/>"
         
@@ -497,9 +499,11 @@ L1:
         Call AddVar(Xresult, "Tel", Tel, False)
         Call AddVar(Xresult, "NiceTel", GetVar(rd, "NiceTel", ""), False)
         Call AddVar(Xresult, "Speed", Int((Timer() - Timer1) * 1000) / 1000, False)
-        ' Pcount is never incremented on this path, so Matches is always 0 here.
+        ' Pcount is never incremented on this path, so Matches is always 0 here. An id that matches
+        ' no record fails with NoFind, as a search that finds nothing does.
         Call AddVar(Xresult, "Matches", Pcount, False)
-        Call AddVar(Xresult, "Result", "Success", False)
+        Call AddVar(Xresult, "Result", IIf(Len(RetXml), "Success", "Fail"), False)
+        If Len(RetXml) = 0 Then Call AddVar(Xresult, "Reason", "NoFind", False)
         FindReal = Xresult
         Exit Function
         End If
@@ -542,7 +546,7 @@ L1:
         & "<attribute name='address1_postalcode'/>" _
         & "<attribute name='address1_city'/>" _
         & "<attribute name='address1_country'/>" _
-        & "<attribute name='customertypecodename'/>" _
+        & "<attribute name='customertypecode'/>" _
         & "<attribute name='statuscodename'/>" _
         & "<attribute name='description'/>"
             Phones = "telephone1,telephone2,telephone3"
@@ -856,7 +860,7 @@ L1:
         & "<attribute name='address1_postalcode'/>" _
         & "<attribute name='address1_city'/>" _
         & "<attribute name='address1_country'/>" _
-        & "<attribute name='customertypecodename'/>" _
+        & "<attribute name='customertypecode'/>" _
         & "<attribute name='statuscodename'/>" _
         & "<attribute name='description'/>" _
         & "</entity></fetch>"

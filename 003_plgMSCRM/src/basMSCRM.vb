@@ -63,7 +63,7 @@ Module basMSCRM
       ' The command is DIAL, one separator character, then the record type letter, as in
       ' "DIAL-A-PHONE1". Any letter other than A or L is treated as a contact.
       If Mid(Cmd, 6, 1) = "A" Then
-        [GetType] = "<fetch mapping='logical'><entity name='account'><attribute name='accountid'/><attribute name='primarycontactid'/><attribute name='name'/><attribute name='telephone1'/><attribute name='telephone2'/><attribute name='fax'/><attribute name='websiteurl'/><attribute name='emailaddress1'/><attribute name='address1_telephone1'/><attribute name='address1_line1'/><attribute name='address1_line2'/><attribute name='address1_line3'/><attribute name='address1_postalcode'/><attribute name='address1_city'/><attribute name='address1_country'/><attribute name='customertypecodename'/><attribute name='statuscodename'/><attribute name='description'/>"
+        [GetType] = "<fetch mapping='logical'><entity name='account'><attribute name='accountid'/><attribute name='primarycontactid'/><attribute name='name'/><attribute name='telephone1'/><attribute name='telephone2'/><attribute name='fax'/><attribute name='websiteurl'/><attribute name='emailaddress1'/><attribute name='address1_telephone1'/><attribute name='address1_line1'/><attribute name='address1_line2'/><attribute name='address1_line3'/><attribute name='address1_postalcode'/><attribute name='address1_city'/><attribute name='address1_country'/><attribute name='customertypecode'/><attribute name='statuscodename'/><attribute name='description'/>"
         ' The Id is escaped because it is placed inside a quoted XML attribute of the fetch query.
         [GetType] = [GetType] & "<filter type='and'><condition attribute= 'accountid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Id) & "'/></filter>" 
         ActionType = 1
@@ -105,10 +105,12 @@ Module basMSCRM
       
       objHost.dial(Phone)
       
-      ' The activity page is given the phone number with only its digits kept.
+      ' The activity page is given the phone number with only its digits kept. The Id and name
+      ' are escaped for the query string, and the party type is the record's CRM type code:
+      ' 1 for an account, 4 for a lead and 2 for a contact.
       DoSmartCmd = Server & "/Activities/Phone/edit.aspx?" & _
-        "&pId=" & Id & "&pType=1&pName=" & Name & _
-        "&partyid=" & Id & "&partytype=1&partyname=" & Name & _
+        "&pId=" & Uri.EscapeDataString(Id) & "&pType=" & Choose(ActionType, 1, 4, 2) & "&pName=" & Uri.EscapeDataString(Name) & _
+        "&partyid=" & Uri.EscapeDataString(Id) & "&partytype=" & Choose(ActionType, 1, 4, 2) & "&partyname=" & Uri.EscapeDataString(Name) & _
         "&partycode=2&partyaddressused=" & _
         "&contactInfo=" & DigitsOnly(Phone, False)
 

@@ -24,7 +24,7 @@ Module basPlugin
         "<attribute name='address1_postalcode'/>" & _
         "<attribute name='address1_city'/>" & _
         "<attribute name='address1_country'/>" & _
-        "<attribute name='customertypecodename'/>" & _
+        "<attribute name='customertypecode'/>" & _
         "<attribute name='statuscodename'/>" & _
         "<attribute name='description'/>"
 

@@ -60,9 +60,8 @@ Partial Public Class frmMain
                         "Location: " & xURL & vbCrLf & _
                         "Date: " & Now.ToLongDateString & vbCrLf & vbCrLf
 
-                    For intCount = 0 To Len(xLine) - 1
-                        xData(intCount) = AscW(xLine.Substring(intCount, 1))
-                    Next
+                    xData = System.Text.Encoding.UTF8.GetBytes(xLine)
+                    intCount = xData.Length
                     conn.Blocking = True
                     conn.Send(xData, intCount, 0)
                     conn.Blocking = False
@@ -86,7 +85,9 @@ Partial Public Class frmMain
                 lstStatus.SelectedIndex = lstStatus.Items.Count - 1
             End If
         Catch ex As Exception
-            'ignore errors
+            ' Any other error is logged and the connection closed, so the client is not left waiting.
+            DealError(ex.Message & " @ plgMSCRM.tmrCheck_Tick")
+            Button2_Click(Nothing, Nothing)
         End Try
 
     End Sub
