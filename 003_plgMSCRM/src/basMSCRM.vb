@@ -90,8 +90,12 @@ Module basMSCRM
     
       nodeList = xmlDoc.GetElementsByTagName("result")
       ' ActionType 1, 2 and 3 select account, lead and contact. Only the first result row is used,
-      ' and GetContact returns Nothing when it is given no row.
+      ' and GetContact returns Nothing when it is given no row, so an Id that names no record
+      ' dials nothing.
       Result = GetContact(Choose(ActionType, "ACCOUNT", "LEAD", "CONTACT"), nodeList(0))
+      If Len(Result) = 0 Then
+        Exit Function
+      End If
       
       ' Each of these two lines drops everything up to and including the first dash. Appending a
       ' dash makes a command with no dash reduce to an empty string instead of failing.
