@@ -1,7 +1,7 @@
 Imports plgActPro
 
 ''' <summary>
-''' Jobs 1 to 7: the ACT! plug-in as the host calls it, over the stand-in's example database.
+''' The ACT! plug-in as the host calls it, over the stand-in's example database.
 ''' </summary>
 Public Class ActProTests
     Private Shared ReadOnly DataFile As String = RepoFile("stubs", "Act", "act-data.xml")

@@ -1,7 +1,7 @@
 Imports plgMSCRM
 
 ''' <summary>
-''' Jobs 12 to 19: the Microsoft CRM plug-in as the host calls it, over the stand-in's example data.
+''' The Microsoft CRM plug-in as the host calls it, over the stand-in's example data.
 ''' </summary>
 Public Class MSCRMTests
     Public Class DialRecorder

@@ -1,7 +1,7 @@
 Imports Act.UI
 
 ''' <summary>
-''' Jobs 8 to 11: the ObroZo add-in as the stand-in ACT! loads it, taking commands in its window.
+''' The ObroZo add-in as the stand-in ACT! loads it, taking commands in its window.
 ''' </summary>
 Public Class ObroZoTests
     Implements IDisposable

@@ -38,7 +38,7 @@ Public fMain As New frmMain
    Private CacheInd As Long
    
 '*****************************************************************************************************************************************
-' Stub the following methods to become plugin interfaces
+' The methods the host calls
 '*****************************************************************************************************************************************
 
 Public Function Install() As String
