@@ -42,31 +42,31 @@ Public fMain As New frmMain
 '*****************************************************************************************************************************************
 
 Public Function Install() As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.Install")
     Resume Next
-L1:
+Done:
     Install = InstallReal()
 End Function
 
 Public Function Uninstall() As String
-    On Error GoTo L0
+    On Error GoTo ErrorHandler
 
 Exit Function
-L0:
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.Uninstall")
     Resume Next
 End Function
 
 Public Function Configure(ByRef rd As String, ByRef page As String) As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.Configure")
     Resume Next
-L1:
+Done:
     ' The dialogs work on the shared TempVars. ShowDialog is modal, so the edited values are
     ' returned only after the dialog closes.
     TempVars = rd
@@ -80,12 +80,12 @@ L1:
 End Function
 
 Public Function Initialize(ByRef DataRd As String, ByRef UserRd As String, ByRef objCallback As Object) As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.Initialize")
     Resume Next
-L1:
+Done:
     ' The host callback is stored before InitializeReal runs so that it can already be used there.
     objHost = objCallback
     ' DataVars holds the merged settings that the rest of the session reads.
@@ -95,24 +95,24 @@ L1:
 End Function
 
 Public Function Uninitialize() As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.Uninitialize")
     Resume Next
-L1:
+Done:
     Uninitialize = UninitializeReal()
     ' The host reference is dropped only after unloading, so cleanup can still reach it.
     objHost = Nothing
 End Function
 
 Public Function Load(ByRef Vars As String) As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.Load")
     Resume Next
-L1:
+Done:
     Load = Me.LoadReal(Vars)
     ' The failure is remembered so that later searches do not try to log in again.
     LoadFail = (VB.UCase(GetVar(Load, "Result", "")) = "FAIL")
@@ -120,22 +120,22 @@ L1:
 End Function
 
 Public Function Unload() As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.Unload")
     Resume Next
-L1:
+Done:
     Unload = UnloadReal()
 End Function
 
 Public Function FindContact(ByVal rd As String) As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.FindContact")
     Resume Next
-L1:
+Done:
     Call AddVar(rd, "Cmd", "FindContact", False)
     ' Input is normalised before searching: the phone number is cut to digits, the text to words,
     ' and Begin to one upper-case letter, so "smith" becomes "S".
@@ -146,12 +146,12 @@ L1:
 End Function
 
 Public Function FindList(ByVal rd As String) As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.FindList")
     Resume Next
-L1:
+Done:
     Call AddVar(rd, "Cmd", "FindList", False)
     ' For lists the number may also arrive as Number when Tel is absent.
     Call AddVar(rd, "Tel", DigitsOnly(GetVar(rd, "Tel", GetVar(rd, "Number", "")), False), False)
@@ -161,22 +161,22 @@ L1:
 End Function
 
 Public Function DoAction(ByVal rd As String) As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.DoAction")
     Resume Next
-L1:
+Done:
     DoAction = DoActionReal(rd)
 End Function
 
 Public Function CacheStart() As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.CacheStart")
     Resume Next
-L1:
+Done:
     CacheState = "START"
     ' Caching can start before Load has run, so the user is authenticated here on demand and the
     ' outcome is kept in LoadFail.
@@ -188,12 +188,12 @@ L1:
 End Function
 
 Public Function CacheEnd() As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.CacheEnd")
     Resume Next
-L1:
+Done:
     ' The list is cleared before CacheRecordReal runs, so the TERMINATE state goes down the
     ' end-of-data branch and returns Eof.
     objCache = Nothing
@@ -202,22 +202,22 @@ L1:
 End Function
 
 Public Function CacheRecord() As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.CacheRecord")
     Resume Next
-L1:
+Done:
     CacheRecord = CacheRecordReal()
 End Function
 
 Public Function Capabilities() As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.Capabilities")
     Resume Next
-L1:
+Done:
     ' Major and minor file version, so 3.2 gives {Version=3.2}, followed by the plug-in's fixed
     ' capability list.
     Capabilities = "{Version=" & System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).FileMajorPart & "." & System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).FileMinorPart & "}" & "{Name=MSCRM}{Description=Microsoft CRM}" & _
@@ -226,12 +226,12 @@ End Function
 
 
 Public Function Blocked() As Boolean
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.Blocked")
     Resume Next
-L1:
+Done:
     Blocked = Busy
 End Function
 
@@ -240,21 +240,21 @@ End Function
 '*****************************************************************************************************************************************
 
 Public Function InstallReal() As String
-    On Error GoTo L0
+    On Error GoTo ErrorHandler
 
 Exit Function
-L0:
+ErrorHandler:
     Call DealError(Err.Description & " @ plgMSCRM.InstallReal")
     Resume Next
 End Function
 
 Public Function InitializeReal() As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ plgMSCRM.Initialize")
     Resume Next
-L1:
+Done:
     'store Server in mscrm dll to have access to it from the mscrm lib
     Server = "http://" & GetVar(DataVars, "Server", "localhost")
     ' Each entity type is enabled unless its setting is 0.
@@ -269,13 +269,13 @@ End Function
 ''' </summary>
 Public Function LoadReal(Optional ByRef rd As String = "") As String
     Dim Text As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Text = Err.Description
     Call DealError(Text & " @ plgMSCRM.Load")
     Resume Next
-L1:
+Done:
     LoadReal = "{Result=Success}"
     
     Select Case GetVar(rd, "Server", 999)
@@ -313,22 +313,22 @@ L1:
 End Function
 
 Public Function UninitializeReal() As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ plgMSCRM.UnloadReal")
     Resume Next
-L1:
+Done:
     Call UnloadReal()
 End Function
 
 Public Function UnloadReal() As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ plgMSCRM.UnloadReal")
     Resume Next
-L1:
+Done:
 
     oBizUser = Nothing
     oUserAuth = Nothing
@@ -341,13 +341,13 @@ Public Function FindReal(ByVal rd As String) As String
     Dim FindTel As String
     Dim Ight As String
     Dim Xresult As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Text = Err.Description
     Call DealError(Text & " @ plgMSCRM.Find")
     Resume Next
-L1:
+Done:
     Dim HowMatch As Integer
     Dim Begin As String
     Dim AccSql As String
@@ -751,21 +751,21 @@ L1:
 End Function
 
 Public Function CheckRunning(ByRef Start As Boolean) As Boolean
-    On Error GoTo L0
+    On Error GoTo ErrorHandler
 
 Exit Function
-L0:
+ErrorHandler:
     Call DealError(Err.Description & " @ plgMSCRM.CheckRunning")
     Resume Next
 End Function
 
 Public Function DoActionReal(ByRef rd As String) As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ Session.DoAction")
     Resume Next
-L1:
+Done:
     Dim Ight As String
     Dim Ie As Object
     Select Case UCase(GetVar(rd, "Action", ""))
@@ -820,12 +820,12 @@ End Function
 ''' </summary>
 Public Function CacheRecordReal() As String
     Dim Xresult As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ plgMSCRM.CacheRecordReal")
     Resume Next
-L1:
+Done:
     Dim oXmlDocument As XmlDocument
     Dim Ight As String
     Dim oXmlNode As XmlElement
@@ -888,7 +888,7 @@ L1:
     ' instead of stopping here, and that is the signal to move to the next stage.
     On Error Resume Next
     oXmlNode = objCache(CacheInd)
-    On Error GoTo L0
+    On Error GoTo ErrorHandler
     
     ' When the current list is used up, the next entity is fetched: RUN1 goes to leads and RUN2
     ' goes to contacts. Any other state, including TERMINATE from CacheEnd, ends the run with Eof
@@ -981,7 +981,7 @@ L1:
     On Error Resume Next
     AddVar(Xresult, "Result", "Success", False)
     Ight = GetContact(IIf(CacheState = "RUN1", "ACCOUNT", IIf(CacheState = "RUN2", "LEAD", "CONTACT")), oXmlNode)
-    On Error GoTo L0
+    On Error GoTo ErrorHandler
     ' The index moves on only after the record has been read, so the following call returns the
     ' next node.
     CacheInd = CacheInd + 1
@@ -990,29 +990,29 @@ L1:
 End Function
 
 Public Function CapabilitiesReal() As String
-    On Error GoTo L0
-    GoTo L1
-L0:
+    On Error GoTo ErrorHandler
+    GoTo Done
+ErrorHandler:
     Call DealError(Err.Description & " @ plgMSCRM.Capabilities")
     Resume Next
-L1:
+Done:
     CapabilitiesReal = "{License=Contact}{Version=3}{Client=1}{Server=1}{NeedContact=Show Contact}"
 End Function
 
 Public Function SetProperty(ByRef Prop As String, ByRef Value As Object) As String
-    On Error GoTo L0
+    On Error GoTo ErrorHandler
 
 Exit Function
-L0:
+ErrorHandler:
     Call DealError(Err.Description & " @ plgMSCRM.SetProperty")
     Resume Next
 End Function
 
 Public Function GetProperty(ByRef Prop As String) As String
-    On Error GoTo L0
+    On Error GoTo ErrorHandler
 
 Exit Function
-L0:
+ErrorHandler:
     Call DealError(Err.Description & " @ plgMSCRM.GetProperty")
     Resume Next
 End Function
