@@ -339,7 +339,7 @@ Public Function FindReal(ByVal rd As String) As String
     Dim Text As String
     Dim Pcount As Short
     Dim FindTel As String
-    Dim Ight As String
+    Dim ListEntry As String
     Dim Xresult As String
     On Error GoTo ErrorHandler
     GoTo Done
@@ -348,30 +348,30 @@ ErrorHandler:
     Call DealError(Text & " @ plgMSCRM.Find")
     Resume Next
 Done:
-    Dim HowMatch As Integer
+    Dim RecordType As Integer
     Dim Begin As String
-    Dim AccSql As String
-    Dim CtcSql As String
-    Dim RetXml As String
-    Dim Ighost As String
-    Dim LeadXml As String
+    Dim Query As String
+    Dim IdQuery As String
+    Dim IdRecord As String
+    Dim Id As String
+    Dim ResultSet As String
     Dim loop1 As Integer
-    Dim InnerXml As String
+    Dim Record As String
     Dim newXmlResult As XmlNodeList
     Dim oXmlDocument As XmlDocument
     
-    Dim newCrmQuery As Object = New Microsoft.Crm.Platform.Proxy.CRMQuery
+    Dim CrmQuery As Object = New Microsoft.Crm.Platform.Proxy.CRMQuery
     Dim Phones As String
     Dim Others As String
     Dim SearchText As String
-    Dim Timer1 As Single
+    Dim StartTime As Single
     Dim Tel As String = GetVar(rd, "Tel", "")
     Dim IsFindList As Boolean
     Dim MaxFind As Short
     Dim Yield As Boolean
-    Dim Accts As Short
+    Dim AlphaFlag As Short
 
-    Timer1 = Timer()
+    StartTime = Timer()
 
     If (oUserAuth Is Nothing) Then
         ' A load that already failed is not retried on each search, so a server that cannot be
@@ -385,30 +385,30 @@ Done:
     MaxFind = CShort(GetVar(rd, "MaxFind", 50))
     Yield = CBool(GetVar(rd, "Yield", 0))
     IsFindList = (UCase(GetVar(rd, "Cmd", "")) = "FINDLIST")
-    Accts = CShort(GetVar(DataVars, "Alpha", 1))
+    AlphaFlag = CShort(GetVar(DataVars, "Alpha", 1))
     ' "#" marks a criterion that was not given.
     Begin = GetVar(rd, "Begin", "#")
     Tel = GetVar(rd, "Tel", "#")
-    Ighost = GetVar(rd, "Id", "#")
+    Id = GetVar(rd, "Id", "#")
     SearchText = GetVar(rd, "Text", "#")
 
-    Timer1 = Timer()
+    StartTime = Timer()
     ' A record id skips the search. Its first letter picks the entity (A for account, L for lead,
     ' anything else for contact), and the rest is the record key.
-    If Ighost <> "#" Then
-        newCrmQuery.Credentials = System.Net.CredentialCache.DefaultCredentials
-        newCrmQuery.Url = Server & "/mscrmservices/CRMQuery.srf"
+    If Id <> "#" Then
+        CrmQuery.Credentials = System.Net.CredentialCache.DefaultCredentials
+        CrmQuery.Url = Server & "/mscrmservices/CRMQuery.srf"
         
         ' Ids are matched with their braces, so "A{abc" becomes "A{abc}" and the query value
         ' becomes "{abc}".
-        If Microsoft.VisualBasic.Right$(Ighost, 1) <> "}" Then
-            Ighost = Ighost & "}"
+        If Microsoft.VisualBasic.Right$(Id, 1) <> "}" Then
+            Id = Id & "}"
         End If
         
-        If Microsoft.VisualBasic.Left$(Ighost, 1) = "A" Then
-        HowMatch = 1
+        If Microsoft.VisualBasic.Left$(Id, 1) = "A" Then
+        RecordType = 1
         
-        CtcSql = "<fetch mapping='logical'>" _
+        IdQuery = "<fetch mapping='logical'>" _
         & "<entity name='account'>" _
         & "<attribute name='accountid'/>" _
         & "<attribute name='primarycontactid'/>" _
@@ -429,11 +429,11 @@ Done:
         & "<attribute name='statuscodename'/>" _
         & "<attribute name='description'/>"
         
-        CtcSql = CtcSql & "<filter type='and'><condition attribute= 'accountid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Mid$(Ighost, 2)) & "'/></filter>"
-        ElseIf Microsoft.VisualBasic.Left$(Ighost, 1) = "L" Then
-        HowMatch = 2
+        IdQuery = IdQuery & "<filter type='and'><condition attribute= 'accountid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Mid$(Id, 2)) & "'/></filter>"
+        ElseIf Microsoft.VisualBasic.Left$(Id, 1) = "L" Then
+        RecordType = 2
         
-        CtcSql = "<fetch mapping='logical'>" _
+        IdQuery = "<fetch mapping='logical'>" _
         & "<entity name='lead'>" _
         & "<attribute name='leadid'/>" _
         & "<attribute name='subject'/>" _
@@ -453,11 +453,11 @@ Done:
         & "<attribute name='address1_city'/>" _
         & "<attribute name='address1_country'/>"
                 
-        CtcSql = CtcSql & "<filter type='and'><condition attribute= 'leadid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Mid$(Ighost, 2)) & "'/></filter>"
+        IdQuery = IdQuery & "<filter type='and'><condition attribute= 'leadid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Mid$(Id, 2)) & "'/></filter>"
         Else
-        HowMatch = 3
+        RecordType = 3
                 
-        CtcSql = "<fetch mapping='logical'>" _
+        IdQuery = "<fetch mapping='logical'>" _
         & "<entity name='contact'>" _
         & "<attribute name='contactid'/>" _
         & "<attribute name='department'/>" _
@@ -480,30 +480,30 @@ Done:
         & "<attribute name='statuscodename'/>" _
         & "<attribute name='description'/>"
          
-        CtcSql = CtcSql & "<filter type='and'><condition attribute= 'contactid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Mid$(Ighost, 2)) & "'/></filter>"
+        IdQuery = IdQuery & "<filter type='and'><condition attribute= 'contactid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Mid$(Id, 2)) & "'/></filter>"
         End If
         
-        CtcSql = CtcSql & "</entity></fetch>"
+        IdQuery = IdQuery & "</entity></fetch>"
                         
-        LeadXml = newCrmQuery.ExecuteQuery(oUserAuth, CtcSql)
+        ResultSet = CrmQuery.ExecuteQuery(oUserAuth, IdQuery)
         oXmlDocument = New XmlDocument
         ' With no resolver, the parser never fetches external resources that the server response
         ' refers to.
         oXmlDocument.XmlResolver = Nothing
-        oXmlDocument.LoadXml("<?xml version='1.0'?>" & LeadXml)
+        oXmlDocument.LoadXml("<?xml version='1.0'?>" & ResultSet)
         newXmlResult = oXmlDocument.GetElementsByTagName("result")
         ' Only the first result is used, since an id matches at most one record.
-        RetXml = GetContact(Choose(HowMatch, "ACCOUNT", "LEAD", "CONTACT"), newXmlResult(0))
+        IdRecord = GetContact(Choose(RecordType, "ACCOUNT", "LEAD", "CONTACT"), newXmlResult(0))
 
-        Xresult = RetXml
+        Xresult = IdRecord
         Call AddVar(Xresult, "Tel", Tel, False)
         Call AddVar(Xresult, "NiceTel", GetVar(rd, "NiceTel", ""), False)
-        Call AddVar(Xresult, "Speed", Int((Timer() - Timer1) * 1000) / 1000, False)
+        Call AddVar(Xresult, "Speed", Int((Timer() - StartTime) * 1000) / 1000, False)
         ' Pcount is never incremented on this path, so Matches is always 0 here. An id that matches
         ' no record fails with NoFind, as a search that finds nothing does.
         Call AddVar(Xresult, "Matches", Pcount, False)
-        Call AddVar(Xresult, "Result", IIf(Len(RetXml), "Success", "Fail"), False)
-        If Len(RetXml) = 0 Then Call AddVar(Xresult, "Reason", "NoFind", False)
+        Call AddVar(Xresult, "Result", IIf(Len(IdRecord), "Success", "Fail"), False)
+        If Len(IdRecord) = 0 Then Call AddVar(Xresult, "Reason", "NoFind", False)
         FindReal = Xresult
         Exit Function
         End If
@@ -522,14 +522,14 @@ Done:
     
     ' Entities are searched in a fixed order: 1 is account, 2 is lead, 3 is contact. Choose relies
     ' on the same numbering to label results.
-    HowMatch = 1
+    RecordType = 1
     Do
     
-        newCrmQuery.Credentials = System.Net.CredentialCache.DefaultCredentials
-        newCrmQuery.Url = Server & "/mscrmservices/CRMQuery.srf"
+        CrmQuery.Credentials = System.Net.CredentialCache.DefaultCredentials
+        CrmQuery.Url = Server & "/mscrmservices/CRMQuery.srf"
                  
-        If HowMatch = 1 Then
-            AccSql = "<fetch mapping='logical' page= '1' count='" & MaxFind & "'>" _
+        If RecordType = 1 Then
+            Query = "<fetch mapping='logical' page= '1' count='" & MaxFind & "'>" _
             & "<entity name='account'>" _
         & "<attribute name='accountid'/>" _
         & "<attribute name='primarycontactid'/>" _
@@ -551,8 +551,8 @@ Done:
         & "<attribute name='description'/>"
             Phones = "telephone1,telephone2,telephone3"
             Others = "address1_primarycontactname,name"
-    ElseIf HowMatch = 2 Then
-    AccSql = "<fetch mapping='logical' page= '1' count='" & MaxFind & "'>" _
+    ElseIf RecordType = 2 Then
+    Query = "<fetch mapping='logical' page= '1' count='" & MaxFind & "'>" _
     & "<entity name='lead'>" _
         & "<attribute name='leadid'/>" _
         & "<attribute name='subject'/>" _
@@ -574,7 +574,7 @@ Done:
         Phones = "telephone1,telephone2,telephone3,mobilephone"
         Others = "fullname,address1_name"
         Else
-        AccSql = "<fetch mapping='logical' page= '1' count='" & MaxFind & "'>" _
+        Query = "<fetch mapping='logical' page= '1' count='" & MaxFind & "'>" _
         & "<entity name='contact'>" _
         & "<attribute name='contactid'/>" _
         & "<attribute name='department'/>" _
@@ -601,69 +601,69 @@ Done:
         Others = "fullname,address1_name"
         End If
         
-        ' Only one filter is applied. Begin wins over Tel, and Tel wins over Text. With Accts = 1
+        ' Only one filter is applied. Begin wins over Tel, and Tel wins over Text. With AlphaFlag = 1
         ' the first field in Others is used, otherwise the second: for accounts that is
         ' address1_primarycontactname or name.
         If Begin <> "#" Then
             ' Escape keeps quotes and angle brackets in user input from breaking the attribute
             ' quoting of the fetch XML. The trailing % makes the condition a prefix match.
-            AccSql = AccSql & "<filter type='and'><condition attribute= '" & IIf(Accts = 1, Left(Others, InStr(Others & ",", ",") - 1), Mid(Others, InStr(Others & ",", ",") + 1)) & "' operator= 'like' value='" & System.Security.SecurityElement.Escape(Begin) & "%'/></filter>"
+            Query = Query & "<filter type='and'><condition attribute= '" & IIf(AlphaFlag = 1, Left(Others, InStr(Others & ",", ",") - 1), Mid(Others, InStr(Others & ",", ",") + 1)) & "' operator= 'like' value='" & System.Security.SecurityElement.Escape(Begin) & "%'/></filter>"
         ElseIf Tel <> "#" Then
-            AccSql = AccSql & "<filter type='or'>"
+            Query = Query & "<filter type='or'>"
             ' This adds one like-condition per comma-separated phone field, joined by or. The loop
             ' uses up Phones, which is rebuilt for each record below.
             Do While Len(Phones) <> 0
-                AccSql = AccSql & "<condition attribute= '" & Left(Phones, InStr(Phones & ",", ",") - 1) & "' operator= 'like' value='" & System.Security.SecurityElement.Escape(FindTel) & "'/>"
+                Query = Query & "<condition attribute= '" & Left(Phones, InStr(Phones & ",", ",") - 1) & "' operator= 'like' value='" & System.Security.SecurityElement.Escape(FindTel) & "'/>"
                 Phones = Mid(Phones, InStr(Phones & ",", ",") + 1)
             Loop
-            AccSql = AccSql & "</filter>"
+            Query = Query & "</filter>"
         ElseIf SearchText <> "#" Then
-            AccSql = AccSql & "<filter type='or'><condition attribute= '" & Left(Others, InStr(Others & ",", ",") - 1) & "' operator= 'like' value='" & System.Security.SecurityElement.Escape(SearchText) & "%'/>" _
+            Query = Query & "<filter type='or'><condition attribute= '" & Left(Others, InStr(Others & ",", ",") - 1) & "' operator= 'like' value='" & System.Security.SecurityElement.Escape(SearchText) & "%'/>" _
             & "<condition attribute= '" & Mid(Others, InStr(Others & ",", ",") + 1) & "' operator= 'like' value='" & System.Security.SecurityElement.Escape(SearchText) & "%'/></filter>"
         End If
     
-        AccSql = AccSql & "</entity></fetch>"
-        LeadXml = ""
+        Query = Query & "</entity></fetch>"
+        ResultSet = ""
         oXmlDocument = New XmlDocument
         oXmlDocument.XmlResolver = Nothing
 
         ' Disabled entity types skip the server call and leave an empty document, so the loop
         ' below finds no results and goes on to the next type.
-        If (HowMatch = 1 And UseAccounts) Or (HowMatch = 2 And UseLeads) Or (HowMatch = 3 And UseContacts) Then
-        LeadXml = newCrmQuery.ExecuteQuery(oUserAuth, AccSql)
-        oXmlDocument.LoadXml("<?xml version='1.0'?>" & LeadXml)
+        If (RecordType = 1 And UseAccounts) Or (RecordType = 2 And UseLeads) Or (RecordType = 3 And UseContacts) Then
+        ResultSet = CrmQuery.ExecuteQuery(oUserAuth, Query)
+        oXmlDocument.LoadXml("<?xml version='1.0'?>" & ResultSet)
         End If
         newXmlResult = oXmlDocument.GetElementsByTagName("result")
         
         If (newXmlResult Is Nothing) Then
-            If HowMatch = 3 Then
+            If RecordType = 3 Then
                 Xresult = "{Result=Fail}{Reason=" & Text & "}"
                 Call AddVar(Xresult, "Tel", Tel, False)
                 Call AddVar(Xresult, "NiceTel", GetVar(rd, "NiceTel", ""), False)
-                Call AddVar(Xresult, "Speed", Int((Timer() - Timer1) * 1000) / 1000, False)
+                Call AddVar(Xresult, "Speed", Int((Timer() - StartTime) * 1000) / 1000, False)
                 FindReal = Xresult
                 Exit Function
             End If
             'continue with next look up
         End If
         For loop1 = 0 To (newXmlResult.Count - 1)
-        InnerXml = GetContact(Choose(HowMatch, "ACCOUNT", "LEAD", "CONTACT"), newXmlResult(loop1))
+        Record = GetContact(Choose(RecordType, "ACCOUNT", "LEAD", "CONTACT"), newXmlResult(loop1))
         
         Phones = ""
         Others = ""
         ' The digits of the four numbers are joined by commas, so a search number cannot match
         ' across two fields. For example, "555-1234" and "(555)9876" give "5551234,5559876,,".
-        Phones = DigitsOnly(GetVar(InnerXml, "Phone1", ""), False) & "," & DigitsOnly(GetVar(InnerXml, "Phone2", ""), False) & "," & DigitsOnly(GetVar(InnerXml, "Phone3", ""), False) & "," & DigitsOnly(GetVar(InnerXml, "Mobile", ""), False)
+        Phones = DigitsOnly(GetVar(Record, "Phone1", ""), False) & "," & DigitsOnly(GetVar(Record, "Phone2", ""), False) & "," & DigitsOnly(GetVar(Record, "Phone3", ""), False) & "," & DigitsOnly(GetVar(Record, "Mobile", ""), False)
             If (SearchText <> "#") Then
                 ' Name and company are wrapped in commas, as ",name,company,", before WordsMatch
                 ' compares them with the search text.
-                Others = Others & "," & WordsOnly(GetVar(InnerXml, "Name", "") & "") & ","
-                Others = Others & WordsOnly(GetVar(InnerXml, "Company", "") & "") & ","
+                Others = Others & "," & WordsOnly(GetVar(Record, "Name", "") & "") & ","
+                Others = Others & WordsOnly(GetVar(Record, "Company", "") & "") & ","
         End If
         If Begin <> "#" Then
-            ' Others is replaced by a single upper-case initial, taken from Name when Accts = 1
+            ' Others is replaced by a single upper-case initial, taken from Name when AlphaFlag = 1
             ' and from Company otherwise, to compare with Begin.
-            Others = UCase$(Left$(IIf(Accts = 1, (GetVar(InnerXml, "Name", "") & ""), (GetVar(InnerXml, "Company", "") & "")), 1))
+            Others = UCase$(Left$(IIf(AlphaFlag = 1, (GetVar(Record, "Name", "") & ""), (GetVar(Record, "Company", "") & "")), 1))
         End If
     
         ' The server filter is loose, so each record is checked again here. It counts when its
@@ -673,16 +673,16 @@ Done:
             Pcount = Pcount + 1
                 
         If IsFindList Then
-            AddVar(Ight, "Id", GetVar(InnerXml, "Id", ""), False)
-            AddVar(Ight, "Name", GetVar(InnerXml, "Name", ""), False)
-            AddVar(Ight, "Company", GetVar(InnerXml, "Company", ""), False)
-            AddVar(Ight, "Phone 1", GetVar(InnerXml, "Phone1", ""), False)
-            AddVar(Ight, "Phone 2", GetVar(InnerXml, "Phone2", ""), False)
-            AddVar(Ight, "Phone 3", GetVar(InnerXml, "Phone3", ""), False)
-            AddVar(Ight, "Mobile", GetVar(InnerXml, "Mobile", ""), False)
+            AddVar(ListEntry, "Id", GetVar(Record, "Id", ""), False)
+            AddVar(ListEntry, "Name", GetVar(Record, "Name", ""), False)
+            AddVar(ListEntry, "Company", GetVar(Record, "Company", ""), False)
+            AddVar(ListEntry, "Phone 1", GetVar(Record, "Phone1", ""), False)
+            AddVar(ListEntry, "Phone 2", GetVar(Record, "Phone2", ""), False)
+            AddVar(ListEntry, "Phone 3", GetVar(Record, "Phone3", ""), False)
+            AddVar(ListEntry, "Mobile", GetVar(Record, "Mobile", ""), False)
             ' Each match is stored as a nested group named List1, List2 and so on, up to MaxFind
             ' entries.
-            AddVar(Xresult, "List" & CStr(Pcount), Ight, False)
+            AddVar(Xresult, "List" & CStr(Pcount), ListEntry, False)
             If Pcount >= MaxFind Then
                 'already have enough, so quit
                 Exit For
@@ -695,7 +695,7 @@ Done:
                 Exit For
                 ElseIf Pcount = 1 Then
 
-            Xresult = InnerXml
+            Xresult = Record
             Call AddVar(Xresult, "Tel", Tel, False)
             Call AddVar(Xresult, "NiceTel", GetVar(rd, "NiceTel", ""), False)
             End If
@@ -723,9 +723,9 @@ Done:
             End If
         End If
         
-        HowMatch = HowMatch + 1
+        RecordType = RecordType + 1
     
-    Loop While HowMatch <= 3
+    Loop While RecordType <= 3
 
     If Pcount > 0 Then
         If IsFindList Then
@@ -733,7 +733,7 @@ Done:
         End If
 
         ' Elapsed seconds are cut to whole milliseconds, so 0.12345 becomes 0.123.
-        Call AddVar(Xresult, "Speed", Int((Timer() - Timer1) * 1000) / 1000, False)
+        Call AddVar(Xresult, "Speed", Int((Timer() - StartTime) * 1000) / 1000, False)
         Call AddVar(Xresult, "Matches", CStr(Pcount), False)
         Call AddVar(Xresult, "Result", "Success", False)
         FindReal = Xresult
@@ -744,7 +744,7 @@ Done:
 
     Call AddVar(Xresult, "Tel", Tel, False)
     Call AddVar(Xresult, "NiceTel", GetVar(rd, "NiceTel", ""), False)
-    Call AddVar(Xresult, "Speed", Int((Timer() - Timer1) * 1000) / 1000, False)
+    Call AddVar(Xresult, "Speed", Int((Timer() - StartTime) * 1000) / 1000, False)
     Call AddVar(Xresult, "Result", "Fail", False)
     Call AddVar(Xresult, "Reason", "NoFind", False)
     FindReal = Xresult
@@ -766,11 +766,11 @@ ErrorHandler:
     Call DealError(Err.Description & " @ Session.DoAction")
     Resume Next
 Done:
-    Dim Ight As String
+    Dim Id As String
     Dim Ie As Object
     Select Case UCase(GetVar(rd, "Action", ""))
         Case "SHOW CONTACT", "SHOWCONTACT"
-            Ight = GetVar(rd, "Id", "")
+            Id = GetVar(rd, "Id", "")
             
             ' Each action opens a new browser window on the matching CRM edit page.
             Ie = CreateObject("InternetExplorer.Application")
@@ -780,29 +780,29 @@ Done:
             
             ' The first letter of the id picks the page and Mid$ strips it off. An empty id opens
             ' the contact page.
-            If Left$(Ight & "x", 1) = "A" Then
-                Ie.Navigate(Server & "/SFA/accts/edit.aspx?id=" & Mid$(Ight, 2))
-            ElseIf Left$(Ight & "x", 1) = "L" Then
-                Ie.Navigate(Server & "/SFA/leads/edit.aspx?id=" & Mid$(Ight, 2))
+            If Left$(Id & "x", 1) = "A" Then
+                Ie.Navigate(Server & "/SFA/accts/edit.aspx?id=" & Mid$(Id, 2))
+            ElseIf Left$(Id & "x", 1) = "L" Then
+                Ie.Navigate(Server & "/SFA/leads/edit.aspx?id=" & Mid$(Id, 2))
             Else
-                Ie.Navigate(Server & "/SFA/conts/edit.aspx?id=" & Mid$(Ight, 2))
+                Ie.Navigate(Server & "/SFA/conts/edit.aspx?id=" & Mid$(Id, 2))
             End If
         Case "NEW CONTACT", "NEWCONTACT"
-            Ight = GetVar(rd, "Id", "")
+            Id = GetVar(rd, "Id", "")
             Ie = CreateObject("InternetExplorer.Application")
             Ie.fullscreen = True
             Ie.fullscreen = False
             Ie.Visible = True
             Ie.Navigate(Server & "/SFA/conts/edit.aspx")
         Case "NEW ACCOUNT"
-            Ight = GetVar(rd, "Id", "")
+            Id = GetVar(rd, "Id", "")
             Ie = CreateObject("InternetExplorer.Application")
             Ie.fullscreen = True
             Ie.fullscreen = False
             Ie.Visible = True
             Ie.Navigate(Server & "/SFA/accts/edit.aspx")
         Case "NEW LEAD"
-            Ight = GetVar(rd, "Id", "")
+            Id = GetVar(rd, "Id", "")
             Ie = CreateObject("InternetExplorer.Application")
             Ie.fullscreen = True
             Ie.fullscreen = False
@@ -827,13 +827,13 @@ ErrorHandler:
     Resume Next
 Done:
     Dim oXmlDocument As XmlDocument
-    Dim Ight As String
+    Dim Record As String
     Dim oXmlNode As XmlElement
     
     Dim CrmQuery As Object = New Microsoft.Crm.Platform.Proxy.CRMQuery
     
     Dim Query As String
-    Dim GetXml As String
+    Dim ResultSet As String
 
     If CacheState = "START" Then
         If (oUserAuth Is Nothing) Then
@@ -869,8 +869,8 @@ Done:
         oXmlDocument.XmlResolver = Nothing
         objCache = Nothing
         If UseAccounts Then
-        GetXml = CrmQuery.ExecuteQuery(oUserAuth, Query)
-        oXmlDocument.LoadXml("<?xml version='1.0'?>" & GetXml)
+        ResultSet = CrmQuery.ExecuteQuery(oUserAuth, Query)
+        oXmlDocument.LoadXml("<?xml version='1.0'?>" & ResultSet)
         End If
         ' A fresh stage always starts reading from its first record.
         CacheInd = 0
@@ -924,8 +924,8 @@ Done:
         ' A disabled entity leaves an empty document, so the next call finds no node and moves
         ' straight on to the next stage.
         If UseLeads Then
-        GetXml = CrmQuery.ExecuteQuery(oUserAuth, Query)
-        oXmlDocument.LoadXml("<?xml version='1.0'?>" & GetXml)
+        ResultSet = CrmQuery.ExecuteQuery(oUserAuth, Query)
+        oXmlDocument.LoadXml("<?xml version='1.0'?>" & ResultSet)
         End If
         CacheInd = 0
         objCache = oXmlDocument.GetElementsByTagName("result")
@@ -962,8 +962,8 @@ Done:
         oXmlDocument.XmlResolver = Nothing
         objCache = Nothing
         If UseContacts Then
-        GetXml = CrmQuery.ExecuteQuery(oUserAuth, Query)
-        oXmlDocument.LoadXml("<?xml version='1.0'?>" & GetXml)
+        ResultSet = CrmQuery.ExecuteQuery(oUserAuth, Query)
+        oXmlDocument.LoadXml("<?xml version='1.0'?>" & ResultSet)
         End If
         CacheInd = 0
         objCache = oXmlDocument.GetElementsByTagName("result")
@@ -980,12 +980,12 @@ Done:
     
     On Error Resume Next
     AddVar(Xresult, "Result", "Success", False)
-    Ight = GetContact(IIf(CacheState = "RUN1", "ACCOUNT", IIf(CacheState = "RUN2", "LEAD", "CONTACT")), oXmlNode)
+    Record = GetContact(IIf(CacheState = "RUN1", "ACCOUNT", IIf(CacheState = "RUN2", "LEAD", "CONTACT")), oXmlNode)
     On Error GoTo ErrorHandler
     ' The index moves on only after the record has been read, so the following call returns the
     ' next node.
     CacheInd = CacheInd + 1
-    AddVar(Xresult, "Fields", Ight, False)
+    AddVar(Xresult, "Fields", Record, False)
     CacheRecordReal = Xresult
 End Function
 
