@@ -43,9 +43,8 @@ Module basMSCRM
     Dim xmlDoc As XmlDocument
     Dim nodeList As XmlNodeList
     Dim Result As String
-    Dim Action As String
-    Dim ActionType As Integer
-    Dim [GetType] As String
+    Dim RecordType As Integer
+    Dim Query As String
     Dim Phone As String
     Dim Name As String
 
@@ -63,23 +62,23 @@ Module basMSCRM
       ' The command is DIAL, one separator character, then the record type letter, as in
       ' "DIAL-A-PHONE1". Any letter other than A or L is treated as a contact.
       If Mid(Cmd, 6, 1) = "A" Then
-        [GetType] = "<fetch mapping='logical'><entity name='account'><attribute name='accountid'/><attribute name='primarycontactid'/><attribute name='name'/><attribute name='telephone1'/><attribute name='telephone2'/><attribute name='fax'/><attribute name='websiteurl'/><attribute name='emailaddress1'/><attribute name='address1_telephone1'/><attribute name='address1_line1'/><attribute name='address1_line2'/><attribute name='address1_line3'/><attribute name='address1_postalcode'/><attribute name='address1_city'/><attribute name='address1_country'/><attribute name='customertypecode'/><attribute name='statuscodename'/><attribute name='description'/>"
+        Query = "<fetch mapping='logical'><entity name='account'><attribute name='accountid'/><attribute name='primarycontactid'/><attribute name='name'/><attribute name='telephone1'/><attribute name='telephone2'/><attribute name='fax'/><attribute name='websiteurl'/><attribute name='emailaddress1'/><attribute name='address1_telephone1'/><attribute name='address1_line1'/><attribute name='address1_line2'/><attribute name='address1_line3'/><attribute name='address1_postalcode'/><attribute name='address1_city'/><attribute name='address1_country'/><attribute name='customertypecode'/><attribute name='statuscodename'/><attribute name='description'/>"
         ' The Id is escaped because it is placed inside a quoted XML attribute of the fetch query.
-        [GetType] = [GetType] & "<filter type='and'><condition attribute= 'accountid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Id) & "'/></filter>" 
-        ActionType = 1
+        Query = Query & "<filter type='and'><condition attribute= 'accountid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Id) & "'/></filter>" 
+        RecordType = 1
       ElseIf Mid(Cmd, 6, 1) = "L" Then
-        [GetType] = "<fetch mapping='logical'><entity name='lead'><attribute name='leadid'/><attribute name='subject'/><attribute name='fullname'/><attribute name='companyname'/><attribute name='telephone1'/><attribute name='telephone2'/><attribute name='telephone3'/><attribute name='mobilephone'/><attribute name='fax'/><attribute name='emailaddress1'/><attribute name='description'/><attribute name='address1_line1'/><attribute name='address1_line2'/><attribute name='address1_line3'/><attribute name='address1_postalcode'/><attribute name='address1_city'/><attribute name='address1_country'/>"
-        [GetType] = [GetType] & "<filter type='and'><condition attribute= 'leadid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Id) & "'/></filter>"
-        ActionType = 2
+        Query = "<fetch mapping='logical'><entity name='lead'><attribute name='leadid'/><attribute name='subject'/><attribute name='fullname'/><attribute name='companyname'/><attribute name='telephone1'/><attribute name='telephone2'/><attribute name='telephone3'/><attribute name='mobilephone'/><attribute name='fax'/><attribute name='emailaddress1'/><attribute name='description'/><attribute name='address1_line1'/><attribute name='address1_line2'/><attribute name='address1_line3'/><attribute name='address1_postalcode'/><attribute name='address1_city'/><attribute name='address1_country'/>"
+        Query = Query & "<filter type='and'><condition attribute= 'leadid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Id) & "'/></filter>"
+        RecordType = 2
       Else
-        [GetType] = "<fetch mapping='logical'><entity name='contact'><attribute name='contactid'/><attribute name='department'/><attribute name='managername'/><attribute name='fullname'/><attribute name='telephone1'/><attribute name='accountid'/><attribute name='telephone2'/><attribute name='mobilephone'/><attribute name='address1_telephone1'/><attribute name='fax'/><attribute name='emailaddress1'/><attribute name='address1_line1'/><attribute name='address1_line2'/><attribute name='address1_line3'/><attribute name='address1_postalcode'/><attribute name='address1_city'/><attribute name='address1_country'/><attribute name='gendercodename'/><attribute name='statuscodename'/><attribute name='description'/>"
-        [GetType] = [GetType] & "<filter type='and'><condition attribute= 'contactid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Id) & "'/></filter>"
-        ActionType = 3
+        Query = "<fetch mapping='logical'><entity name='contact'><attribute name='contactid'/><attribute name='department'/><attribute name='managername'/><attribute name='fullname'/><attribute name='telephone1'/><attribute name='accountid'/><attribute name='telephone2'/><attribute name='mobilephone'/><attribute name='address1_telephone1'/><attribute name='fax'/><attribute name='emailaddress1'/><attribute name='address1_line1'/><attribute name='address1_line2'/><attribute name='address1_line3'/><attribute name='address1_postalcode'/><attribute name='address1_city'/><attribute name='address1_country'/><attribute name='gendercodename'/><attribute name='statuscodename'/><attribute name='description'/>"
+        Query = Query & "<filter type='and'><condition attribute= 'contactid' operator= 'eq' value='" & System.Security.SecurityElement.Escape(Id) & "'/></filter>"
+        RecordType = 3
       End If
   
       ' Closes the entity and fetch elements opened by whichever branch ran.
-      [GetType] = [GetType] & "</entity></fetch>"
-      Result = oProxy.ExecuteQuery(oUserAuth, [GetType])
+      Query = Query & "</entity></fetch>"
+      Result = oProxy.ExecuteQuery(oUserAuth, Query)
       
       If Len(Result) = 0 Then
         Exit Function
@@ -89,10 +88,10 @@ Module basMSCRM
       xmlDoc.LoadXml("<?xml version='1.0'?>" & Result)
     
       nodeList = xmlDoc.GetElementsByTagName("result")
-      ' ActionType 1, 2 and 3 select account, lead and contact. Only the first result row is used,
+      ' RecordType 1, 2 and 3 select account, lead and contact. Only the first result row is used,
       ' and GetContact returns Nothing when it is given no row, so an Id that names no record
       ' dials nothing.
-      Result = GetContact(Choose(ActionType, "ACCOUNT", "LEAD", "CONTACT"), nodeList(0))
+      Result = GetContact(Choose(RecordType, "ACCOUNT", "LEAD", "CONTACT"), nodeList(0))
       If Len(Result) = 0 Then
         Exit Function
       End If
@@ -105,7 +104,7 @@ Module basMSCRM
       Cmd = Mid(Cmd, InStr(Cmd & "-", "-") + 1)
       Phone = GetVar(Result, Cmd, "")
       ' Accounts keep their name under Company, while leads and contacts keep it under Name.
-      Name = GetVar(Result, Choose(ActionType, "Company", "Name", "Name"), "")
+      Name = GetVar(Result, Choose(RecordType, "Company", "Name", "Name"), "")
       
       objHost.dial(Phone)
       
@@ -113,8 +112,8 @@ Module basMSCRM
       ' are escaped for the query string, and the party type is the record's CRM type code:
       ' 1 for an account, 4 for a lead and 2 for a contact.
       DoSmartCmd = Server & "/Activities/Phone/edit.aspx?" & _
-        "&pId=" & Uri.EscapeDataString(Id) & "&pType=" & Choose(ActionType, 1, 4, 2) & "&pName=" & Uri.EscapeDataString(Name) & _
-        "&partyid=" & Uri.EscapeDataString(Id) & "&partytype=" & Choose(ActionType, 1, 4, 2) & "&partyname=" & Uri.EscapeDataString(Name) & _
+        "&pId=" & Uri.EscapeDataString(Id) & "&pType=" & Choose(RecordType, 1, 4, 2) & "&pName=" & Uri.EscapeDataString(Name) & _
+        "&partyid=" & Uri.EscapeDataString(Id) & "&partytype=" & Choose(RecordType, 1, 4, 2) & "&partyname=" & Uri.EscapeDataString(Name) & _
         "&partycode=2&partyaddressused=" & _
         "&contactInfo=" & DigitsOnly(Phone, False)
 
