@@ -312,9 +312,8 @@ Error_Handler:
         Dim StartTime As Single
         Dim MaxFind As Short
 
-        Dim xmlOut As String
         Dim ResultXML As String
-        Dim xmlPeople As Object
+        Dim People As Object
         Dim person As String
         Dim Match As Integer
         Dim rdFound As String
@@ -407,11 +406,10 @@ Error_Handler:
                 End If
             End If
             sFilter += "</entity></fetch>"
-            xmlOut = ""
             ' Pass 1 reads ACT!'s companies and pass 2 its contacts, as CacheRecordReal reads them.
-            xmlPeople = If(Pass = 1, CObj(ACTFM.Companies.GetCompanies(Nothing, Nothing)), ACTFM.Contacts.GetContacts(Nothing))
+            People = If(Pass = 1, CObj(ACTFM.Companies.GetCompanies(Nothing, Nothing)), ACTFM.Contacts.GetContacts(Nothing))
 
-            If xmlPeople Is Nothing Then
+            If People Is Nothing Then
                 If Pass = 3 Then
                     ResultXML = "{Result=Fail}{Reason=" & s & "}"
                     AddVar(ResultXML, "Tel", sTel)
@@ -421,9 +419,9 @@ Error_Handler:
                     Exit Function
                 End If
             End If
-            For Match = 0 To xmlPeople.Count - 1
+            For Match = 0 To People.Count - 1
 
-                person = If(Pass = 1, GetCompany(xmlPeople(Match)), GetContact(xmlPeople(Match)))
+                person = If(Pass = 1, GetCompany(People(Match)), GetContact(People(Match)))
                 Fields = ""
                 FieldList = ""
                 ' Fields holds the four phone numbers as digits only, comma-separated, so a
@@ -530,7 +528,7 @@ Error_Handler:
     '-------------------------------------------------------------------------------------------------------------------------------------
     Public Function DoActionReal(ByRef rd As String) As String
         On Error GoTo Error_Handler
-        Dim tact As String
+        Dim Cmd As String
         Dim Wnd As Long
         Dim vID As String
         Dim Pre As String
@@ -540,27 +538,27 @@ Error_Handler:
         ' picks the command and is stripped before sending.
         Pre = Left(vID, 2)
         vID = Mid(vID, 3)
-        tact = rd
+        Cmd = rd
         Select Case UCase(GetVar(rd, "Action"))
             ' All these actions open the record. An Id without the CP prefix is treated as a
             ' contact.
             Case "SHOW CONTACT", "SHOWCONTACT", "SHOW CONTACT IN LIST", "ADD CONTACT HISTORY ITEM"
                 If Pre = "CP" Then
-                    AddVar(tact, "Cmd", "ShowCompany")
-                    AddVar(tact, "Id", vID)
+                    AddVar(Cmd, "Cmd", "ShowCompany")
+                    AddVar(Cmd, "Id", vID)
                 Else
-                    AddVar(tact, "Cmd", "ShowContact")
-                    AddVar(tact, "Id", vID)
+                    AddVar(Cmd, "Cmd", "ShowContact")
+                    AddVar(Cmd, "Id", vID)
                 End If
 
             Case "NEW CONTACT", "NEWCONTACT"
-                AddVar(tact, "Cmd", "NewContact")
+                AddVar(Cmd, "Cmd", "NewContact")
             Case Else
                 ' Any other action makes no command, so nothing is sent.
-                tact = ""
+                Cmd = ""
         End Select
 
-        If Len(tact) > 0 Then
+        If Len(Cmd) > 0 Then
             ' The command goes to a window of the CRM-side plug-in. When that window is missing, a
             ' window titled like the CRM tells "not running" apart from "plug-in not installed".
             Wnd = FindWindow(0, "ObroZoAct2005")
@@ -577,7 +575,7 @@ Error_Handler:
 
                 ' &HC is WM_SETTEXT, so the command string arrives as the new text of the
                 ' SmartCmdAct2005 child window.
-                If Wnd Then SendMessageText(Wnd, &HC&, 0, tact)
+                If Wnd Then SendMessageText(Wnd, &HC&, 0, Cmd)
             End If
         End If
 
@@ -722,13 +720,13 @@ Error_Handler:
         AddVar(GetContact, "Id", "CT" & itm.ID.ToString())
         AddVar(GetContact, "Name", itm.FullName)
         AddVar(GetContact, "Company", itm.Company, True)
-        Dim GetContact2 As String
-        GetContact2 = itm.FullName
+        Dim NiceName As String
+        NiceName = itm.FullName
         ' NiceName is "Name, Firm". The comma appears only when both parts are non-empty, so one
         ' empty part leaves just the other.
-        If Len(GetContact2) > 0 And Len(itm.Company) > 0 Then GetContact2 = GetContact2 & ", "
-        GetContact2 = GetContact2 & itm.Company
-        AddVar(GetContact, "NiceName", GetContact2, True)
+        If Len(NiceName) > 0 And Len(itm.Company) > 0 Then NiceName = NiceName & ", "
+        NiceName = NiceName & itm.Company
+        AddVar(GetContact, "NiceName", NiceName, True)
         AddVar(GetContact, "Dept", itm.Fields("TBL_CONTACT.DEPARTMENT", True), True)
         AddVar(GetContact, "Business", itm.Fields("TBL_CONTACT.BUSINESS_PHONE", True), True)
         AddVar(GetContact, "Business2", itm.Fields("TBL_CONTACT.ALTERNATE_PHONE", True), True)
