@@ -71,7 +71,7 @@ End Sub
         On Error GoTo Err_Handler
 
         Dim Contacts As ContactList
-        Dim Tod As Act.Framework.Histories.HistoryType
+        Dim AccessType As Act.Framework.Histories.HistoryType
         Dim ids(0) As System.Guid
         Dim id As String = GetVar(Vars, "Id", "")
 
@@ -89,11 +89,11 @@ End Sub
 
                 ' The history entry uses the type named "Access", with start and end both set
                 ' to the current time.
-                Tod = ActApp.ActFramework.Histories.GetHistoryType("Access")
+                AccessType = ActApp.ActFramework.Histories.GetHistoryType("Access")
 
                 With ActApp.ActFramework.Histories
                     Dim Hist As History
-                    Hist = .CreateHistory(Contacts(0), Nothing, Tod, False, Now(), Now(), "", "")
+                    Hist = .CreateHistory(Contacts(0), Nothing, AccessType, False, Now(), Now(), "", "")
                     ' CreateHistory only builds the item. Update stores it.
                     Hist.Update()
                 End With
@@ -116,7 +116,7 @@ Exit Sub
         Contact.FullName = ""
 
         ' The phone is set before Update so the new contact is saved with it.
-        Contact.Fields("TBL_CONTACT." & "BUSINESS_PHONE", True) = GetVar(Vars, "NiceTel", "")
+        Contact.Fields("TBL_CONTACT.BUSINESS_PHONE", True) = GetVar(Vars, "NiceTel", "")
         Contact.Update()
         ActApp.UIContactManager.ShowContact(Contact)
 
