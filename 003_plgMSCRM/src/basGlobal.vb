@@ -46,7 +46,7 @@ Module basGlobal
 			Vars = Mid(Vars, Len(lr) + Len(lv) + 4)
 			' Cut by the declared length rather than at the next "}", so a value that contains "}"
 			' is removed whole. Here 6 + 3 + 2 = 11 is just past the closing brace.
-			Vars = lr & Mid(Vars, CDbl(Val(Vars)) + 3 + InStr(Vars & ")", ")"))
+			Vars = lr & Mid(Vars, Val(Vars) + 3 + InStr(Vars & ")", ")"))
 		Else
 			' Entries in the untyped "{NAME=value}" form end at the first "}".
 			ps = InStr(1, Vars, "{" & UCase(lv) & "=", CompareMethod.Text)
@@ -95,20 +95,20 @@ Error_Handler:
 		ps = InStr(1, rd, "{" & UCase(lv) & "(", CompareMethod.Text)
 		If ps > 0 Then
 			lt = Mid(rd, ps + Len(lv) + 2, 10)
-			lx = CDbl(Val(lt))
+			lx = Val(lt)
 			' Leading digits mean the entry has no type letter, so it is read as text.
 			If lx <> 0 Then
 				typ = "S"
 			Else
 				typ = Left(lt, 1)
-				lx = CDbl(Val(Mid(lt, 2)))
+				lx = Val(Mid(lt, 2))
 			End If
 			' The value starts after "=". For "{City(S6)=London}" found at 1: 1 + 4 + 4 + 2 = 11,
 			' and 6 characters give "London".
 			lt = Mid(rd, ps + Len(lv) + InStr(lt & "=", "=") + 2, lx)
 			Select Case typ
 				Case "D" : GetVar = CDate(lt)
-				Case "N" : GetVar = CDbl(Val(lt))
+				Case "N" : GetVar = Val(lt)
 				Case Else : GetVar = lt
 			End Select
 		Else
@@ -138,7 +138,7 @@ Error_Handler:
 			nm = Left(nm, InStr(nm & "=", "=") - 1)
 			' This skips "(" and the type letter to read the length. Zero means the value runs to
 			' the next "}".
-			Dim lv As Integer = CDbl(Val(Mid(nm, InStr(nm & "(", "(") + 2)))
+			Dim lv As Integer = Val(Mid(nm, InStr(nm & "(", "(") + 2))
 			nm = Left(nm, InStr(nm & "(", "(") - 1)
 			Dim ls As String
 			If lv > 0 Then
