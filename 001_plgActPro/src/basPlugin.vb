@@ -6,10 +6,9 @@ Module basPlugin
     Public Sub DealError(ByVal errl As String)
         ' Logging failures are ignored so reporting never raises.
         On Error Resume Next
-        Dim sError As String = "Act Professional"
         Dim intFileNumber As Integer = FreeFile()
         FileOpen(intFileNumber, "c:\oak.log", OpenMode.Append)
-        PrintLine(intFileNumber, sError & " - " & Now() & "   " & Err.Description & " @ " & errl)
+        PrintLine(intFileNumber, PluginDescription & " - " & Now() & "   " & Err.Description & " @ " & errl)
         FileClose(intFileNumber)
         Console.WriteLine(errl)
     End Sub

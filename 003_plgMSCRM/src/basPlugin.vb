@@ -71,10 +71,9 @@ Module basPlugin
         ' Logging failures are ignored so a broken log file cannot raise another error.
         On Error Resume Next
 
-        Dim oth As String = "Microsoft CRM"
         Dim fh As Integer = FreeFile()
         FileOpen(fh, "c:\oak.log", OpenMode.Append)
-        PrintLine(fh, oth & " - " & Now() & "   " & Err.Description & " @ " & errl)
+        PrintLine(fh, PluginDescription & " - " & Now() & "   " & Err.Description & " @ " & errl)
         FileClose(fh)
 		System.Console.WriteLine(errl)
 	End Sub
