@@ -28,7 +28,7 @@ Partial Public Class frmMain
                 End If
             ElseIf xStatus = 1 Then
                 Dim xData(2048) As Byte
-                Dim intRC As Integer = conn.Receive(xData, 2048, 0)
+                Dim intRC As Integer = conn.Receive(xData, 2048, System.Net.Sockets.SocketFlags.None)
 
                 lstStatus.Items.Add("Receiving data...")
 
@@ -63,7 +63,7 @@ Partial Public Class frmMain
                     xData = System.Text.Encoding.UTF8.GetBytes(xLine)
                     intCount = xData.Length
                     conn.Blocking = True
-                    conn.Send(xData, intCount, 0)
+                    conn.Send(xData, intCount, System.Net.Sockets.SocketFlags.None)
                     conn.Blocking = False
 
                     conn.Close()
